@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="DPAPIService.asmx.vb" Class="AlnoVio.DPAPI.Objects.DPAPIService" %>
