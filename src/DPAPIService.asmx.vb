@@ -2390,8 +2390,8 @@ Public Class DPAPIService
                                 'Second connection for customer and line lookups
                                 Dim rc1 As Int32 = DPComm1.DPConnect("", "", "", "")
                                 If rc1 = 0 Then
-
-
+                                    AlnoVioCmd = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                                    rc1 = DPComm1.DPSendMessage(AlnoVioCmd)
                                 End If
 
                                 'Get a list of orders that match the criteria
