@@ -85,8 +85,8 @@ Partial Public Class Server
                     Stream.Write(Bytes, 0, Bytes.Length)
                     If Conn.Closed Then Exit Do
                 Loop
-            Catch ex As IOException
-                ' the client went away
+            Catch ex As Exception
+                ' the client went away, or sent what is not a message: drop the connection
             End Try
         End Using
     End Sub
