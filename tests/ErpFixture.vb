@@ -8,7 +8,7 @@ Imports Xunit
 Public Class ErpFixture
     Implements IDisposable
 
-    Public ReadOnly Server As DPServer.Server
+    Private ReadOnly Server As DPServer.Server
 
     Public Sub New()
         Server = New DPServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DPServerData.json"))

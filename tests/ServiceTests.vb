@@ -102,8 +102,8 @@ Public Class ServiceTests
         Assert.True(Service.UpdateOrderShipments(Shipment).Success)
         Assert.Equal({"0", DPLib.DPCurrentDate(), "2", "UPS", "Ground", "Shipped FedEx", "12.5"}, ErpFixture.Erp("getrec~filetype=so01,key=7001,fields=(ldate,packages,scac,pronum,status,framt)"))
         Assert.Equal({"0", "Tracking #: 1Z999"}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,4),fields=(desc)"))
-        Assert.Equal({"0", "Shipped Via UPS Ground", "Shipped on " & DPLib.DPFormatDate(DPLib.DPCurrentDate())}, {ErpFixture.Erp("getrec~filetype=so02,key=(7001,3),fields=(desc)")(0),
-            ErpFixture.Erp("getrec~filetype=so02,key=(7001,3),fields=(desc)")(1), ErpFixture.Erp("getrec~filetype=so02,key=(7001,5),fields=(desc)")(1)})
+        Assert.Equal({"0", "Shipped Via UPS Ground"}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,3),fields=(desc)"))
+        Assert.Equal({"0", "Shipped on " & DPLib.DPFormatDate(DPLib.DPCurrentDate())}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,5),fields=(desc)"))
         Assert.Equal({"0", "FedEx Shipment", "Tracking #: 1Z999", "Weight: 10.5 lbs"}, ErpFixture.Erp("getrec~filetype=note,key=(so01,7001),fields=(title,note[2],note[4])"))
         Assert.Equal("2", Service.UpdateOrderShipments(New OrderShipmentRequest With {.Username = "admin", .Password = "secret", .OrderShipmentList = ""}).ErrorCode)
     End Sub

@@ -102,10 +102,9 @@ Partial Public Class Server
         Return Encoding.ASCII.GetString(Buffer)
     End Function
 
-    ' What belongs to one connection: its login, set values, open range and record being added.
+    ' What belongs to one connection: its login, set date, open range, record being added and posting.
     Private Class Connection
         Public User As UserInfo
-        Public Company As String = ""
         Public SetDate As String = ""
         Public Closed As Boolean
         Public Range As List(Of Dictionary(Of String, String))
@@ -168,7 +167,6 @@ Partial Public Class Server
 
     Private Shared Function Arg(ByVal Args As Dictionary(Of String, Object), ByVal Name As String) As String
         If Not Args.ContainsKey(Name) Then Return ""
-        If TypeOf Args(Name) Is List(Of String) Then Return String.Join(",", DirectCast(Args(Name), List(Of String)))
         Return CStr(Args(Name))
     End Function
 
@@ -188,7 +186,6 @@ Partial Public Class Server
         Dim Args As Dictionary(Of String, Object) = ParseArgs(If(Parts.Length > 1, Parts(1), ""))
         Select Case Verb
             Case "set"
-                If Args.ContainsKey("company") Then Conn.Company = Arg(Args, "company")
                 If Arg(Args, "date").Length > 0 Then Conn.SetDate = Arg(Args, "date")
                 Return "0"
             Case "login"
