@@ -85,15 +85,20 @@ Public Class PostingTests
 
     <Fact>
     Public Sub PostARPaymentPaysTheListedItems()
-        Dim Before As Double = Balance("1001")
-        Dim Paid As ARPaymentResponse = Service.PostARPayment(New ARPaymentRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1001", .TransactionDate = "121626",
-            .PaymentAmount = "110", .PaymentTypeCCorACH = "CC", .CreditCardNumber = "4111111111111111", .CreditCardExpiration = "1228", .CreditCardHolderName = "Ann Lee",
-            .OpenItemList = "[{""InvoiceNumber"":""5001"",""InvoiceType"":""1"",""InvoiceDate"":""110126"",""InvoiceAmount"":""110""}]"})
+        ' 45 + 9.99, 5.22 tax (9.5 %) and 6 freight: a total of 66.21 that is not exact as a Double.
+        Dim Before As Double = Balance("1002")
+        Dim Invoice As ARInvoiceResponse = Service.PostARInvoice(New ARInvoiceRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .InvoiceDate = "121526",
+            .ShipZip = "90210", .TaxAmount = "5.22", .FreightAmount = "6", .InvoiceDetail = "[{""ItemNumber"":""H300"",""LineDescription"":""Hammer"",""Quantity"":""3"",""UnitOfMeasure"":""EA"",""UnitPrice"":""15"",""SalesAmount"":""45""}," &
+            "{""ItemNumber"":""012345678905"",""LineDescription"":""Widget"",""Quantity"":""1"",""UnitOfMeasure"":""EA"",""UnitPrice"":""9.99"",""SalesAmount"":""9.99""}]"})
+        Assert.Equal(Before + 66.21, Balance("1002"), 2)
+        Dim Paid As ARPaymentResponse = Service.PostARPayment(New ARPaymentRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .TransactionDate = "121626",
+            .PaymentAmount = "66.21", .PaymentTypeCCorACH = "CC", .CreditCardNumber = "4111111111111111", .CreditCardExpiration = "1228", .CreditCardHolderName = "Bob Baker",
+            .OpenItemList = "[{""InvoiceNumber"":""" & Invoice.InvoiceNumber & """,""InvoiceType"":""1"",""InvoiceDate"":""121526"",""InvoiceAmount"":""66.21""}]"})
         Assert.True(Paid.Success)
         Assert.NotEmpty(Paid.AuthNumber)
-        Dim After As GetCustomerResponse = Customer("1001")
-        Assert.DoesNotContain("5001", JArray.Parse(After.UnpaidItems).Select(Function(i) i("InvoiceNumber").ToString()))
-        Assert.Equal(Before - 110, CDbl(After.BalanceDue), 2)
+        Dim After As GetCustomerResponse = Customer("1002")
+        Assert.DoesNotContain(Invoice.InvoiceNumber, JArray.Parse(After.UnpaidItems).Select(Function(i) i("InvoiceNumber").ToString()))
+        Assert.Equal(Before, CDbl(After.BalanceDue), 2)
     End Sub
 
     <Fact>

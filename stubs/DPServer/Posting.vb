@@ -88,7 +88,7 @@ Partial Public Class Server
         For i As Integer = 0 To Items.Count - 1
             Dim Item As Dictionary(Of String, String) = Items(i)
             Item("paidtodate") = CStr(Math.Round(Num(FieldOf(Item, "paidtodate")) + Num(Details(i)(4)), 2))
-            If Num(Item("paidtodate")) >= Num(FieldOf(Item, "saleamt")) + Num(FieldOf(Item, "taxamt")) + Num(FieldOf(Item, "framt")) Then Item("paidyn") = "1"
+            If Num(Item("paidtodate")) >= Math.Round(Num(FieldOf(Item, "saleamt")) + Num(FieldOf(Item, "taxamt")) + Num(FieldOf(Item, "framt")), 2) Then Item("paidyn") = "1"
         Next
         Cust("ageing[4]") = CStr(Math.Round(Num(FieldOf(Cust, "ageing[4]")) - Num(Header(5)), 2))
         LastAuth += 1
