@@ -30,7 +30,7 @@ Public Class DPAPIService
             Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
             If rc = 0 Then
-                AlnoVioCmd = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                AlnoVioCmd = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                 If rc <> 0 Then
                     aRV.ErrorCode = "3"
@@ -94,7 +94,7 @@ Public Class DPAPIService
             Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
             If rc = 0 Then
-                Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                 If rc <> 0 Then
                     aRV.ErrorCode = "3"
@@ -108,7 +108,7 @@ Public Class DPAPIService
                             CustomerYN = "N"
                         End If
                     Else
-                        iCustNumber = aRequest.CustomerNumber
+                        iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                         CustomerYN = "Y"
                         iCustNumber = iCustNumber.Replace("(", "")
                         iCustNumber = iCustNumber.Replace(")", "")
@@ -116,7 +116,7 @@ Public Class DPAPIService
                         iCustNumber = iCustNumber.Replace(" ", "")
                     End If
 
-                    AlnoVioCmd = "getrec~filetype=im01,key=`" & aRequest.ItemNumber & "`,fields=(desc,desc2,desc3,desc4,um,qty,reserve,order,count,price[1])"
+                    AlnoVioCmd = "getrec~filetype=im01,key=`" & DPLib.DPCommandText(aRequest.ItemNumber) & "`,fields=(desc,desc2,desc3,desc4,um,qty,reserve,order,count,price[1])"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc = 0 Then
                         iDesc = DPComm.DPGetResult(1)
@@ -156,10 +156,10 @@ Public Class DPAPIService
                         aRV.RetailPrice = iRetailPrice
                         aRV.CustomerPrice = iRetailPrice
 
-                        Dim SQLItemNumber As String = aRequest.ItemNumber
+                        Dim SQLItemNumber As String = DPLib.DPCommandText(aRequest.ItemNumber)
                         If CustomerYN = "Y" Then
                             'Get the customer price
-                            AlnoVioCmd = "getprice~itemno=" & SQLItemNumber & ",custno=" & iCustNumber
+                            AlnoVioCmd = "getprice~itemno=`" & SQLItemNumber & "`,custno=`" & iCustNumber & "`"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc = 0 Then
                                 iCustPrice = DPComm.DPGetResult(1)
@@ -171,7 +171,7 @@ Public Class DPAPIService
                     Else
                         'If getrec by item number fails, get the item with barcode number (keyno=5)
 
-                        AlnoVioCmd = "getrec~filetype=im01,keyno=5,key=`" & aRequest.ItemNumber & "`,fields=(desc,desc2,desc3,desc4,um,qty,reserve,order,count,price[1],num)"
+                        AlnoVioCmd = "getrec~filetype=im01,keyno=5,key=`" & DPLib.DPCommandText(aRequest.ItemNumber) & "`,fields=(desc,desc2,desc3,desc4,um,qty,reserve,order,count,price[1],num)"
                         rc = DPComm.DPSendMessage(AlnoVioCmd)
                         If rc = 0 Then
                             iDesc = DPComm.DPGetResult(1)
@@ -204,7 +204,7 @@ Public Class DPAPIService
                             If CustomerYN = "Y" Then
                                 'Get the customer price
 
-                                AlnoVioCmd = "getprice~itemno=" & SQLItemNumber & ",custno=" & iCustNumber
+                                AlnoVioCmd = "getprice~itemno=`" & SQLItemNumber & "`,custno=`" & iCustNumber & "`"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
                                     iCustPrice = DPComm.DPGetResult(1)
@@ -255,7 +255,7 @@ Public Class DPAPIService
             Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
             If rc = 0 Then
-                Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                 If rc <> 0 Then
                     aRV.ErrorCode = "3"
@@ -269,11 +269,11 @@ Public Class DPAPIService
                         aRV.ErrorDesc = "Permission Denied"
                         aRV.Success = False
                     Else
-                        AlnoVioCmd = "updrec~filetype=im01,key=`" & aRequest.ItemNumber & "`,fields=(updphyscnt,count),"
+                        AlnoVioCmd = "updrec~filetype=im01,key=`" & DPLib.DPCommandText(aRequest.ItemNumber) & "`,fields=(updphyscnt,count),"
                         AlnoVioCmd = AlnoVioCmd & "data=(Y," & Convert.ToString(aRequest.NewCount) & "),op=commit"
                         rc = DPComm.DPSendMessage(AlnoVioCmd)
                         If rc <> 0 Then
-                            AlnoVioCmd = "updrec~filetype=im01,keyno=5,key=`" & aRequest.ItemNumber & "`,fields=(updphyscnt,count),"
+                            AlnoVioCmd = "updrec~filetype=im01,keyno=5,key=`" & DPLib.DPCommandText(aRequest.ItemNumber) & "`,fields=(updphyscnt,count),"
                             AlnoVioCmd = AlnoVioCmd & "data=(Y," & Convert.ToString(aRequest.NewCount) & "),op=commit"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc <> 0 Then
@@ -325,7 +325,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
                 If rc = 0 Then
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -346,34 +346,34 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.VendorAddress1) = True Then
                                 VendorAddress1 = ""
                             Else
-                                VendorAddress1 = aRequest.VendorAddress1
+                                VendorAddress1 = DPLib.DPCommandText(aRequest.VendorAddress1)
                             End If
                             Dim VendorAddress2 As String
                             If String.IsNullOrEmpty(aRequest.VendorAddress2) = True Then
                                 VendorAddress2 = ""
                             Else
-                                VendorAddress2 = aRequest.VendorAddress2
+                                VendorAddress2 = DPLib.DPCommandText(aRequest.VendorAddress2)
                             End If
                             Dim VendorCity As String
                             If String.IsNullOrEmpty(aRequest.VendorCity) = True Then
                                 VendorCity = ""
                             Else
-                                VendorCity = aRequest.VendorCity
+                                VendorCity = DPLib.DPCommandText(aRequest.VendorCity)
                             End If
                             Dim VendorState As String
                             If String.IsNullOrEmpty(aRequest.VendorState) = True Then
                                 VendorState = ""
                             Else
-                                VendorState = aRequest.VendorState
+                                VendorState = DPLib.DPCommandText(aRequest.VendorState)
                             End If
                             Dim VendorZip As String
                             If String.IsNullOrEmpty(aRequest.VendorZip) = True Then
                                 VendorZip = ""
                             Else
-                                VendorZip = aRequest.VendorZip
+                                VendorZip = DPLib.DPCommandText(aRequest.VendorZip)
                             End If
 
-                            AlnoVioCmd = "getrec~filetype=ap01,key=`" & aRequest.VendorNumber & "`,fields=(name)"
+                            AlnoVioCmd = "getrec~filetype=ap01,key=`" & DPLib.DPCommandText(aRequest.VendorNumber) & "`,fields=(name)"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
                             If rc <> 0 Then
@@ -396,7 +396,7 @@ Public Class DPAPIService
                                 If Len(VendorZip) > 0 Then
                                     AlnoVioCmd = AlnoVioCmd & ",vzip[1]"
                                 End If
-                                AlnoVioCmd = AlnoVioCmd & "),data=(`" & aRequest.VendorNumber & "`,`" & aRequest.VendorName & "`"
+                                AlnoVioCmd = AlnoVioCmd & "),data=(`" & DPLib.DPCommandText(aRequest.VendorNumber) & "`,`" & DPLib.DPCommandText(aRequest.VendorName) & "`"
                                 If Len(VendorAddress1) > 0 Then
                                     AlnoVioCmd = AlnoVioCmd & ",`" & VendorAddress1 & "`"
                                 End If
@@ -426,9 +426,9 @@ Public Class DPAPIService
                             Else
 
                                 'Vendor Exists.  Change It
-                                AlnoVioCmd = "updrec~filetype=ap01,key=`" & aRequest.VendorNumber & "`,fields=(name"
+                                AlnoVioCmd = "updrec~filetype=ap01,key=`" & DPLib.DPCommandText(aRequest.VendorNumber) & "`,fields=(name"
                                 AlnoVioCmd = AlnoVioCmd & ",vaddr1[1],vaddr2[1],vcity[1],vstate[1],vzip[1]),data=(`"
-                                AlnoVioCmd = AlnoVioCmd & aRequest.VendorName & "`,`" & VendorAddress1
+                                AlnoVioCmd = AlnoVioCmd & DPLib.DPCommandText(aRequest.VendorName) & "`,`" & VendorAddress1
                                 AlnoVioCmd = AlnoVioCmd & "`,`" & VendorAddress2 & "`,`" & VendorCity & "`,`" & VendorState
                                 AlnoVioCmd = AlnoVioCmd & "`,`" & VendorZip & "`),op=commit"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
@@ -489,7 +489,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
                 If rc = 0 Then
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -531,12 +531,12 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                                 iCustNumber = ""
                             Else
-                                iCustNumber = aRequest.CustomerNumber
+                                iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerName) = True Then
                                 iCustName = ""
                             Else
-                                iCustName = aRequest.CustomerName
+                                iCustName = DPLib.DPCommandText(aRequest.CustomerName)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerAddress1) = True Then
                                 iCustAddr1 = ""
@@ -544,7 +544,7 @@ Public Class DPAPIService
                                     AddrFld1 = "N"
                                 End If
                             Else
-                                iCustAddr1 = aRequest.CustomerAddress1
+                                iCustAddr1 = DPLib.DPCommandText(aRequest.CustomerAddress1)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerAddress2) = True Then
                                 iCustAddr2 = ""
@@ -552,7 +552,7 @@ Public Class DPAPIService
                                     AddrFld2 = "N"
                                 End If
                             Else
-                                iCustAddr2 = aRequest.CustomerAddress2
+                                iCustAddr2 = DPLib.DPCommandText(aRequest.CustomerAddress2)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerCity) = True Then
                                 iCustCity = ""
@@ -560,7 +560,7 @@ Public Class DPAPIService
                                     CityFld = "N"
                                 End If
                             Else
-                                iCustCity = aRequest.CustomerCity
+                                iCustCity = DPLib.DPCommandText(aRequest.CustomerCity)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerState) = True Then
                                 iCustState = ""
@@ -568,7 +568,7 @@ Public Class DPAPIService
                                     StateFld = "N"
                                 End If
                             Else
-                                iCustState = aRequest.CustomerState
+                                iCustState = DPLib.DPCommandText(aRequest.CustomerState)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerZip) = True Then
                                 iCustZip = ""
@@ -576,7 +576,7 @@ Public Class DPAPIService
                                     ZipFld = "N"
                                 End If
                             Else
-                                iCustZip = aRequest.CustomerZip
+                                iCustZip = DPLib.DPCommandText(aRequest.CustomerZip)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerCountry) = True Then
                                 iCustCountry = ""
@@ -584,7 +584,7 @@ Public Class DPAPIService
                                     CountryFld = "N"
                                 End If
                             Else
-                                iCustCountry = aRequest.CustomerCountry
+                                iCustCountry = DPLib.DPCommandText(aRequest.CustomerCountry)
                             End If
                             If String.IsNullOrEmpty(aRequest.Contact) = True Then
                                 iCustContact = ""
@@ -592,7 +592,7 @@ Public Class DPAPIService
                                     ContactFld = "N"
                                 End If
                             Else
-                                iCustContact = aRequest.Contact
+                                iCustContact = DPLib.DPCommandText(aRequest.Contact)
                             End If
                             If String.IsNullOrEmpty(aRequest.PhoneNumber) = True Then
                                 iCustPhone = ""
@@ -600,7 +600,7 @@ Public Class DPAPIService
                                     PhoneFld = "N"
                                 End If
                             Else
-                                iCustPhone = aRequest.PhoneNumber
+                                iCustPhone = DPLib.DPCommandText(aRequest.PhoneNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                                 iCustEmail = ""
@@ -608,7 +608,7 @@ Public Class DPAPIService
                                     EmailFld = "N"
                                 End If
                             Else
-                                iCustEmail = aRequest.EmailAddress
+                                iCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                             End If
 
                             iCustNumber = iCustNumber.Replace("(", "")
@@ -860,7 +860,7 @@ Public Class DPAPIService
 
                 If rc = 0 Then
 
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -879,87 +879,87 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                                 iCustNumber = ""
                             Else
-                                iCustNumber = aRequest.CustomerNumber
+                                iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.InvoiceType) = True Then
                                 iARType = "1"
                             Else
-                                iARType = aRequest.InvoiceType
+                                iARType = DPLib.DPCommandText(aRequest.InvoiceType)
                             End If
                             If String.IsNullOrEmpty(aRequest.InvoiceDate) = True Then
                                 iInvDate = ""
                             Else
-                                iInvDate = aRequest.InvoiceDate
+                                iInvDate = DPLib.DPCommandText(aRequest.InvoiceDate)
                             End If
                             If String.IsNullOrEmpty(aRequest.Description) = True Then
                                 iDesc = ""
                             Else
-                                iDesc = aRequest.Description
+                                iDesc = DPLib.DPCommandText(aRequest.Description)
                             End If
                             If String.IsNullOrEmpty(aRequest.SONumber) = True Then
                                 iSONumber = ""
                             Else
-                                iSONumber = aRequest.SONumber
+                                iSONumber = DPLib.DPCommandText(aRequest.SONumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerPO) = True Then
                                 iCustPO = ""
                             Else
-                                iCustPO = aRequest.CustomerPO
+                                iCustPO = DPLib.DPCommandText(aRequest.CustomerPO)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipName) = True Then
                                 iShipName = ""
                             Else
-                                iShipName = aRequest.ShipName
+                                iShipName = DPLib.DPCommandText(aRequest.ShipName)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipAddr1) = True Then
                                 iShipAddr1 = ""
                             Else
-                                iShipAddr1 = aRequest.ShipAddr1
+                                iShipAddr1 = DPLib.DPCommandText(aRequest.ShipAddr1)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipAddr2) = True Then
                                 iShipAddr2 = ""
                             Else
-                                iShipAddr2 = aRequest.ShipAddr2
+                                iShipAddr2 = DPLib.DPCommandText(aRequest.ShipAddr2)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipCity) = True Then
                                 iShipCity = ""
                             Else
-                                iShipCity = aRequest.ShipCity
+                                iShipCity = DPLib.DPCommandText(aRequest.ShipCity)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipState) = True Then
                                 iShipState = ""
                             Else
-                                iShipState = aRequest.ShipState
+                                iShipState = DPLib.DPCommandText(aRequest.ShipState)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipZip) = True Then
                                 iShipZip = ""
                             Else
-                                iShipZip = aRequest.ShipZip
+                                iShipZip = DPLib.DPCommandText(aRequest.ShipZip)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipCountry) = True Then
                                 iShipCountry = ""
                             Else
-                                iShipCountry = aRequest.ShipCountry
+                                iShipCountry = DPLib.DPCommandText(aRequest.ShipCountry)
                             End If
                             If String.IsNullOrEmpty(aRequest.DiscountPercent) = True Then
                                 iDisc = ""
                             Else
-                                iDisc = aRequest.DiscountPercent
+                                iDisc = DPLib.DPCommandText(aRequest.DiscountPercent)
                             End If
                             If String.IsNullOrEmpty(aRequest.Salesman) = True Then
                                 iSalesman = ""
                             Else
-                                iSalesman = aRequest.Salesman
+                                iSalesman = DPLib.DPCommandText(aRequest.Salesman)
                             End If
                             If String.IsNullOrEmpty(aRequest.FreightAmount) = True Then
                                 iFreight = ""
                             Else
-                                iFreight = aRequest.FreightAmount
+                                iFreight = DPLib.DPCommandText(aRequest.FreightAmount)
                             End If
                             If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                                 iCustEmail = ""
                             Else
-                                iCustEmail = aRequest.EmailAddress
+                                iCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                             End If
                             If String.IsNullOrEmpty(aRequest.TaxAmount) = True Then
                                 xTaxAmt = "0.00"
@@ -1015,7 +1015,7 @@ Public Class DPAPIService
                                 'Look up the tax code by ship zip
 
                                 If CDbl(xTaxAmt) <> 0 Then
-                                    AlnoVioCmd = "getrec~filetype=ar06,begkey=" & iShipZip & ",endkey=" & iShipZip & "ZZZZZ,fields=(num,prate)"
+                                    AlnoVioCmd = "getrec~filetype=ar06,begkey=`" & iShipZip & "`,endkey=`" & iShipZip & "ZZZZZ`,fields=(num,prate)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
                                         xTaxCode = DPComm.DPGetResult(1)
@@ -1024,7 +1024,7 @@ Public Class DPAPIService
                                     End If
                                 End If
 
-                                DPComm.DPSendMessage("Set~Date=" & iInvDate)
+                                DPComm.DPSendMessage("Set~Date=`" & iInvDate & "`")
 
                                 'Customer Found
                                 AlnoVioCmd = "postar~op=add,rectype=header,data=(`" & iARType & "`,`" & iCustNumber & "`,`" & iInvDate & "`,`" & iInvNo & "`,`"
@@ -1208,7 +1208,7 @@ Public Class DPAPIService
 
                 If rc = 0 Then
 
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -1227,92 +1227,92 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                                 iCustNumber = ""
                             Else
-                                iCustNumber = aRequest.CustomerNumber
+                                iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.OrderType) = True Then
                                 iSOType = "1"
                             Else
-                                iSOType = aRequest.OrderType
+                                iSOType = DPLib.DPCommandText(aRequest.OrderType)
                             End If
                             If String.IsNullOrEmpty(aRequest.OrderDate) = True Then
                                 iTransDate = ""
                             Else
-                                iTransDate = aRequest.OrderDate
+                                iTransDate = DPLib.DPCommandText(aRequest.OrderDate)
                             End If
                             If String.IsNullOrEmpty(aRequest.Description) = True Then
                                 iDesc = ""
                             Else
-                                iDesc = aRequest.Description
+                                iDesc = DPLib.DPCommandText(aRequest.Description)
                             End If
                             If String.IsNullOrEmpty(aRequest.SONumber) = True Then
                                 iSONumber = ""
                             Else
-                                iSONumber = aRequest.SONumber
+                                iSONumber = DPLib.DPCommandText(aRequest.SONumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.CustomerPO) = True Then
                                 iCustPO = ""
                             Else
-                                iCustPO = aRequest.CustomerPO
+                                iCustPO = DPLib.DPCommandText(aRequest.CustomerPO)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipName) = True Then
                                 iShipName = ""
                             Else
-                                iShipName = aRequest.ShipName
+                                iShipName = DPLib.DPCommandText(aRequest.ShipName)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipAddr1) = True Then
                                 iShipAddr1 = ""
                             Else
-                                iShipAddr1 = aRequest.ShipAddr1
+                                iShipAddr1 = DPLib.DPCommandText(aRequest.ShipAddr1)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipAddr2) = True Then
                                 iShipAddr2 = ""
                             Else
-                                iShipAddr2 = aRequest.ShipAddr2
+                                iShipAddr2 = DPLib.DPCommandText(aRequest.ShipAddr2)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipCity) = True Then
                                 iShipCity = ""
                             Else
-                                iShipCity = aRequest.ShipCity
+                                iShipCity = DPLib.DPCommandText(aRequest.ShipCity)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipState) = True Then
                                 iShipState = ""
                             Else
-                                iShipState = aRequest.ShipState
+                                iShipState = DPLib.DPCommandText(aRequest.ShipState)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipZip) = True Then
                                 iShipZip = ""
                             Else
-                                iShipZip = aRequest.ShipZip
+                                iShipZip = DPLib.DPCommandText(aRequest.ShipZip)
                             End If
                             If String.IsNullOrEmpty(aRequest.ShipCountry) = True Then
                                 iShipCountry = ""
                             Else
-                                iShipCountry = aRequest.ShipCountry
+                                iShipCountry = DPLib.DPCommandText(aRequest.ShipCountry)
                             End If
                             If String.IsNullOrEmpty(aRequest.DiscountPercent) = True Then
                                 iDisc = ""
                             Else
-                                iDisc = aRequest.DiscountPercent
+                                iDisc = DPLib.DPCommandText(aRequest.DiscountPercent)
                             End If
                             If String.IsNullOrEmpty(aRequest.Salesman) = True Then
                                 iSalesman = ""
                             Else
-                                iSalesman = aRequest.Salesman
+                                iSalesman = DPLib.DPCommandText(aRequest.Salesman)
                             End If
                             If String.IsNullOrEmpty(aRequest.FreightAmount) = True Then
                                 iFreight = ""
                             Else
-                                iFreight = aRequest.FreightAmount
+                                iFreight = DPLib.DPCommandText(aRequest.FreightAmount)
                             End If
                             If String.IsNullOrEmpty(aRequest.DepositAmount) = True Then
                                 iDeposit = ""
                             Else
-                                iDeposit = aRequest.DepositAmount
+                                iDeposit = DPLib.DPCommandText(aRequest.DepositAmount)
                             End If
                             If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                                 iCustEmail = ""
                             Else
-                                iCustEmail = aRequest.EmailAddress
+                                iCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                             End If
                             If String.IsNullOrEmpty(aRequest.TaxAmount) = True Then
                                 xTaxAmt = "0.00"
@@ -1322,12 +1322,12 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.ShipVia) = True Then
                                 iShipVia = ""
                             Else
-                                iShipVia = aRequest.ShipVia
+                                iShipVia = DPLib.DPCommandText(aRequest.ShipVia)
                             End If
                             If String.IsNullOrEmpty(aRequest.TrackingNumber) = True Then
                                 TrackingNumber = ""
                             Else
-                                TrackingNumber = aRequest.TrackingNumber
+                                TrackingNumber = DPLib.DPCommandText(aRequest.TrackingNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.OrderDetail) = True Then
                                 xItemBuf = ""
@@ -1384,7 +1384,7 @@ Public Class DPAPIService
 
                                 'Look up the tax code by ship zip
                                 If CDbl(xTaxAmt) <> 0 Then
-                                    AlnoVioCmd = "getrec~filetype=ar06,begkey=" & iShipZip & ",endkey=" & iShipZip & "ZZZZZ,fields=(num,prate)"
+                                    AlnoVioCmd = "getrec~filetype=ar06,begkey=`" & iShipZip & "`,endkey=`" & iShipZip & "ZZZZZ`,fields=(num,prate)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
                                         iTaxCode = DPComm.DPGetResult(1)
@@ -1514,8 +1514,8 @@ Public Class DPAPIService
                                         If iDeposit.Length > 0 Then
                                             If CDbl(iDeposit) <> 0 Then
                                                 Dim POSTDepositType As String = DPLib.DPVar("DPSODepositType")
-                                                AlnoVioCmd = "postdep~orderno=" & iOrderNumber & ",amt=" & iDeposit & ",paytype=" & POSTDepositType
-                                                AlnoVioCmd = AlnoVioCmd & ",name=" & iBillingType & ",cardno=,expdate="
+                                                AlnoVioCmd = "postdep~orderno=`" & iOrderNumber & "`,amt=`" & iDeposit & "`,paytype=" & POSTDepositType
+                                                AlnoVioCmd = AlnoVioCmd & ",name=`" & iBillingType & "`,cardno=,expdate="
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
                                                     'Deposit Successful
@@ -1536,7 +1536,7 @@ Public Class DPAPIService
                                             CurrentTime = DPLib.DPCurrentTime()
                                             Note1 = "Billing Information"
                                             AlnoVioCmd = "addrec~filetype=note,fields=(filetype,account,user,date,time,title)"
-                                            AlnoVioCmd = AlnoVioCmd & ",data=(so01," & iOrderNumber & ",`"
+                                            AlnoVioCmd = AlnoVioCmd & ",data=(so01,`" & iOrderNumber & "`,`"
                                             AlnoVioCmd = AlnoVioCmd & UserName & "`,"
                                             AlnoVioCmd = AlnoVioCmd & CurrentDate & ","
                                             AlnoVioCmd = AlnoVioCmd & CurrentTime
@@ -1723,7 +1723,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
                 If rc = 0 Then
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -1741,13 +1741,13 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                                 iCustNumber = ""
                             Else
-                                iCustNumber = aRequest.CustomerNumber
+                                iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                             End If
 
                             If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                                 iCustEmail = ""
                             Else
-                                iCustEmail = aRequest.EmailAddress
+                                iCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                             End If
 
                             iCustNumber = iCustNumber.Replace("(", "")
@@ -1817,8 +1817,8 @@ Public Class DPAPIService
                                     'Total owed = sum of all ageing buckets
                                     TotalOwnedDbl = CDbl(iBal3) + CDbl(iBal2) + CDbl(iBal1) + CDbl(iBalCurr) + CDbl(iBalExtra)
                                     'get list of transactions
-                                    AlnoVioCmd = "getrec~filetype=ar02,begkey=(" & iCustNumber & ",#f,#f,#f),"
-                                    AlnoVioCmd = AlnoVioCmd & "endkey=(" & iCustNumber & ",#l,#l,#l),"
+                                    AlnoVioCmd = "getrec~filetype=ar02,begkey=(`" & iCustNumber & "`,#f,#f,#f),"
+                                    AlnoVioCmd = AlnoVioCmd & "endkey=(`" & iCustNumber & "`,#l,#l,#l),"
                                     AlnoVioCmd = AlnoVioCmd & "fields=(date,type,invnum,desc,paidyn,saleamt,taxamt,framt,duedate,postdate,paidtodate)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     While rc = 0
@@ -1951,7 +1951,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
 
                 If rc = 0 Then
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -1962,12 +1962,12 @@ Public Class DPAPIService
                         If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                             iCustNumber = ""
                         Else
-                            iCustNumber = aRequest.CustomerNumber
+                            iCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                         End If
                         If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                             iCustEmail = ""
                         Else
-                            iCustEmail = aRequest.EmailAddress
+                            iCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                         End If
                         If String.IsNullOrEmpty(aRequest.CustomerPassword) = True Then
                             iPassword = ""
@@ -2101,7 +2101,7 @@ Public Class DPAPIService
 
                 If rc = 0 Then
 
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -2120,22 +2120,22 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CustomerNumber) = True Then
                                 xCustNumber = ""
                             Else
-                                xCustNumber = aRequest.CustomerNumber
+                                xCustNumber = DPLib.DPCommandText(aRequest.CustomerNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.EmailAddress) = True Then
                                 xCustEmail = ""
                             Else
-                                xCustEmail = aRequest.EmailAddress
+                                xCustEmail = DPLib.DPCommandText(aRequest.EmailAddress)
                             End If
                             If String.IsNullOrEmpty(aRequest.TransactionType) = True Then
                                 xTransType = "8"
                             Else
-                                xTransType = aRequest.TransactionType
+                                xTransType = DPLib.DPCommandText(aRequest.TransactionType)
                             End If
                             If String.IsNullOrEmpty(aRequest.TransactionDate) = True Then
                                 xTransDate = ""
                             Else
-                                xTransDate = aRequest.TransactionDate
+                                xTransDate = DPLib.DPCommandText(aRequest.TransactionDate)
                             End If
                             If String.IsNullOrEmpty(aRequest.Description) = True Then
                                 xDesc = ""
@@ -2145,7 +2145,7 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.PaymentAmount) = True Then
                                 xTransAmt = "0.0"
                             Else
-                                xTransAmt = aRequest.PaymentAmount
+                                xTransAmt = DPLib.DPCommandText(aRequest.PaymentAmount)
                             End If
                             If String.IsNullOrEmpty(aRequest.PaymentTypeCCorACH) = True Then
                                 xTransFlag = "CC"
@@ -2155,32 +2155,32 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CreditCardNumber) = True Then
                                 xCCNumber = ""
                             Else
-                                xCCNumber = aRequest.CreditCardNumber
+                                xCCNumber = DPLib.DPCommandText(aRequest.CreditCardNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.CreditCardExpiration) = True Then
                                 xCCExp = ""
                             Else
-                                xCCExp = aRequest.CreditCardExpiration
+                                xCCExp = DPLib.DPCommandText(aRequest.CreditCardExpiration)
                             End If
                             If String.IsNullOrEmpty(aRequest.CreditCardSecurityCode) = True Then
                                 xCCCVV = ""
                             Else
-                                xCCCVV = aRequest.CreditCardSecurityCode
+                                xCCCVV = DPLib.DPCommandText(aRequest.CreditCardSecurityCode)
                             End If
                             If String.IsNullOrEmpty(aRequest.CreditCardHolderName) = True Then
                                 xCCName = ""
                             Else
-                                xCCName = aRequest.CreditCardHolderName
+                                xCCName = DPLib.DPCommandText(aRequest.CreditCardHolderName)
                             End If
                             If String.IsNullOrEmpty(aRequest.ACHBankAccountNumber) = True Then
                                 xACHNumber = ""
                             Else
-                                xACHNumber = aRequest.ACHBankAccountNumber
+                                xACHNumber = DPLib.DPCommandText(aRequest.ACHBankAccountNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.ACHBankRoutingNumber) = True Then
                                 xACHRoute = ""
                             Else
-                                xACHRoute = aRequest.ACHBankRoutingNumber
+                                xACHRoute = DPLib.DPCommandText(aRequest.ACHBankRoutingNumber)
                             End If
                             If String.IsNullOrEmpty(aRequest.OpenItemList) = True Then
                                 xItemBuf = ""
@@ -2225,7 +2225,7 @@ Public Class DPAPIService
                                 aRV.Success = False
                             Else
 
-                                DPComm.DPSendMessage("set~date=" & xTransDate)
+                                DPComm.DPSendMessage("set~date=`" & xTransDate & "`")
 
                                 'Customer Found
                                 If StrComp(xTransFlag, "ACH", vbTextCompare) = 0 Then
@@ -2240,9 +2240,9 @@ Public Class DPAPIService
                                     End If
                                     xCardData = xCardData & "|" & xCCCVV
                                 End If
-                                AlnoVioCmd = "payar~op=add,rectype=header,data=(" & xTransType & ",`" & xCustNumber & "`,`"
+                                AlnoVioCmd = "payar~op=add,rectype=header,data=(`" & xTransType & "`,`" & xCustNumber & "`,`"
                                 AlnoVioCmd = AlnoVioCmd & xTransDate & "`," & xNotes & ",Payment,"
-                                AlnoVioCmd = AlnoVioCmd & xTransAmt & "," & xPayFlag & ",`" & xCardData & "`,`" & xCCExp & "`,`"
+                                AlnoVioCmd = AlnoVioCmd & "`" & xTransAmt & "`," & xPayFlag & ",`" & xCardData & "`,`" & xCCExp & "`,`"
                                 AlnoVioCmd = AlnoVioCmd & xCCName & "`,`" & xPONumber & "`,`" & xRefTrack & "`,`" & xCheckNumber & "`,`"
                                 AlnoVioCmd = AlnoVioCmd & xEntryDate & "`,`" & xUser & "`)"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
@@ -2259,8 +2259,8 @@ Public Class DPAPIService
                                             xInvDate = GetJSONResult(xJSONData.ToString, "InvoiceDate")
                                             xInvBalance = GetJSONResult(xJSONData.ToString, "InvoiceAmount")
 
-                                            AlnoVioCmd = "payar~op=add,rectype=detail,data=(`" & xCustNumber & "`," & xInvNumber
-                                            AlnoVioCmd = AlnoVioCmd & "," & xInvType & "," & xInvDate & "," & xInvBalance & ")"
+                                            AlnoVioCmd = "payar~op=add,rectype=detail,data=(`" & xCustNumber & "`,`" & xInvNumber
+                                            AlnoVioCmd = AlnoVioCmd & "`,`" & xInvType & "`,`" & xInvDate & "`,`" & xInvBalance & "`)"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                                             If rc = 0 Then
                                                 'Item Added
@@ -2355,7 +2355,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
                 If rc = 0 Then
 
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -2378,7 +2378,7 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.NewStatus) = True Then
                                 JSONResultStr = ""
                             Else
-                                JSONResultStr = aRequest.NewStatus
+                                JSONResultStr = DPLib.DPCommandText(aRequest.NewStatus)
                             End If
 
                             If SOStatus.Length = 0 Or JSONResultStr.Length = 0 Then
@@ -2390,7 +2390,7 @@ Public Class DPAPIService
                                 'Second connection for customer and line lookups
                                 Dim rc1 As Int32 = DPComm1.DPConnect("", "", "", "")
                                 If rc1 = 0 Then
-                                    AlnoVioCmd = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                                    AlnoVioCmd = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                                     rc1 = DPComm1.DPSendMessage(AlnoVioCmd)
                                 End If
 
@@ -2429,7 +2429,7 @@ Public Class DPAPIService
                                             CustomerPhone = ""
                                             CustomerFax = ""
                                             CustomerContact = ""
-                                            AlnoVioCmd = "getrec~filetype=ar01,key=" & CustNumber & ",fields=(addr1[1],addr2[1],addr3[1],addr4[1],city[1],"
+                                            AlnoVioCmd = "getrec~filetype=ar01,key=`" & CustNumber & "`,fields=(addr1[1],addr2[1],addr3[1],addr4[1],city[1],"
                                             AlnoVioCmd = AlnoVioCmd & "state[1],zip[1],cntry[1],phone,fax,contact)"
                                             rc1 = DPComm1.DPSendMessage(AlnoVioCmd)
                                             If rc1 = 0 Then
@@ -2468,8 +2468,8 @@ Public Class DPAPIService
                                             'Get Weight
                                             WeightAccum = 0
 
-                                            AlnoVioCmd = "getrec~filetype=so02,begkey=(" & SONumber & ",#f),"
-                                            AlnoVioCmd = AlnoVioCmd & "endkey=(" & SONumber & ",#l),"
+                                            AlnoVioCmd = "getrec~filetype=so02,begkey=(`" & SONumber & "`,#f),"
+                                            AlnoVioCmd = AlnoVioCmd & "endkey=(`" & SONumber & "`,#l),"
                                             AlnoVioCmd = AlnoVioCmd & "fields=(qtyord,qtyshp,weight)"
                                             rc1 = DPComm1.DPSendMessage(AlnoVioCmd)
 
@@ -2581,7 +2581,7 @@ Public Class DPAPIService
                 Dim rc As Integer = DPComm.DPConnect("", "", "", "")
                 If rc = 0 Then
 
-                    Dim AlnoVioCmd As String = "login~username=" & aRequest.Username & ",password=" & aRequest.Password
+                    Dim AlnoVioCmd As String = "login~username=`" & DPLib.DPCommandText(aRequest.Username) & "`,password=`" & DPLib.DPCommandText(aRequest.Password) & "`"
                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                     If rc <> 0 Then
                         aRV.ErrorCode = "3"
@@ -2599,7 +2599,7 @@ Public Class DPAPIService
                             If String.IsNullOrEmpty(aRequest.CarrierCode) = True Then
                                 SOCarrier = ""
                             Else
-                                SOCarrier = aRequest.CarrierCode
+                                SOCarrier = DPLib.DPCommandText(aRequest.CarrierCode)
                             End If
                             If String.IsNullOrEmpty(aRequest.AddTrackingDetailYN) = True Then
                                 TrackDetailYN = "N"
@@ -2685,7 +2685,7 @@ Public Class DPAPIService
                                         If StrComp(TrackNoteYN, "Y", vbTextCompare) = 0 Then
 
                                             AlnoVioCmd = "addrec~filetype=note,fields=(filetype,account,user,date,time,title)"
-                                            AlnoVioCmd = AlnoVioCmd & ",data=(so01," & SONumber & ",`"
+                                            AlnoVioCmd = AlnoVioCmd & ",data=(so01,`" & SONumber & "`,`"
                                             AlnoVioCmd = AlnoVioCmd & "FedEx" & "`,"
                                             AlnoVioCmd = AlnoVioCmd & DPLib.DPCurrentDate() & ","
                                             AlnoVioCmd = AlnoVioCmd & DPLib.DPCurrentTime()
@@ -2751,7 +2751,7 @@ Public Class DPAPIService
         Dim dic As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(ResultStr)
 
         Try
-            Return dic(ResultField)
+            Return DPLib.DPCommandText(dic(ResultField))
         Catch ex As Exception
             Return ""
         End Try

@@ -114,6 +114,11 @@ Public Class DPLib
         ZeroPad = StrDup((iSize - Len(str)), "0") & Trim(str)
     End Function
 
+    ' Text for a value in backticks in an ERP command: a backtick in it, which would end the value, becomes a quote.
+    Public Shared Function DPCommandText(ByVal Value As String) As String
+        DPCommandText = If(Value, "").Replace("`", "'")
+    End Function
+
     Public Shared Function DPSetLoggedIn(LoginID As String, Password As String, LoginName As String) As Integer
         System.Web.HttpContext.Current.Session("LoginID") = LoginID
         System.Web.HttpContext.Current.Session("Password") = Password
@@ -148,7 +153,7 @@ Public Class DPLib
 
         strLoginID = CStr(System.Web.HttpContext.Current.Session("LoginID"))
         strPassword = CStr(System.Web.HttpContext.Current.Session("Password"))
-        strMessage = "login~username=" & strLoginID & ",password=" & strPassword
+        strMessage = "login~username=`" & DPCommandText(strLoginID) & "`,password=`" & DPCommandText(strPassword) & "`"
         i = objPWR.DPSendMessage(strMessage)
 
         If i = 0 Then

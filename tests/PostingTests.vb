@@ -99,6 +99,13 @@ Public Class PostingTests
         Dim After As GetCustomerResponse = Customer("1002")
         Assert.DoesNotContain(Invoice.InvoiceNumber, JArray.Parse(After.UnpaidItems).Select(Function(i) i("InvoiceNumber").ToString()))
         Assert.Equal(Before, CDbl(After.BalanceDue), 2)
+        ' Amounts written with a thousands separator are paid whole.
+        Dim Large As ARInvoiceResponse = Service.PostARInvoice(New ARInvoiceRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002",
+            .InvoiceDetail = "[{""ItemNumber"":""H300"",""Quantity"":""80"",""UnitPrice"":""15"",""SalesAmount"":""1200""}]"})
+        Assert.True(Service.PostARPayment(New ARPaymentRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .PaymentAmount = "1,200.00",
+            .OpenItemList = "[{""InvoiceNumber"":""" & Large.InvoiceNumber & """,""InvoiceType"":""1"",""InvoiceDate"":""121626"",""InvoiceAmount"":""1,200.00""}]"}).Success)
+        Assert.DoesNotContain(Large.InvoiceNumber, JArray.Parse(Customer("1002").UnpaidItems).Select(Function(i) i("InvoiceNumber").ToString()))
+        Assert.Equal(Before, Balance("1002"), 2)
     End Sub
 
     <Fact>

@@ -17,6 +17,7 @@ Public Class ServiceTests
         Assert.Equal({"1", "Login Not Specified"}, {NoName.ErrorCode, NoName.ErrorDesc})
         Assert.Equal("3", Service.CountAccess(New AccessRequest With {.Username = "admin", .Password = "wrong"}).ErrorCode)
         Assert.Equal("4", Service.CountAccess(New AccessRequest With {.Username = "clerk", .Password = "clerk1"}).ErrorCode)
+        Assert.Equal("4", Service.CountAccess(New AccessRequest With {.Username = "sales", .Password = "top,secret"}).ErrorCode)
     End Sub
 
     <Fact>
@@ -54,6 +55,8 @@ Public Class ServiceTests
         Assert.Equal("Update Vendor Success", Updated.ErrorDesc)
         Assert.Equal({"0", "Parts Two", "5 Road", ""}, ErpFixture.Erp("getrec~filetype=ap01,key=`V100`,fields=(name,vaddr1[1],vcity[1])"))
         Assert.Equal("2", Service.UpdateVendor(New VendorRequest With {.Username = "admin", .Password = "secret", .VendorNumber = ""}).ErrorCode)
+        Assert.True(Service.UpdateVendor(New VendorRequest With {.Username = "admin", .Password = "secret", .VendorNumber = "V300", .VendorName = "Bob`s Tools", .VendorCity = "Peoria"}).Success)
+        Assert.Equal({"0", "Bob's Tools", "Peoria"}, ErpFixture.Erp("getrec~filetype=ap01,key=`V300`,fields=(name,vcity[1])"))
     End Sub
 
     <Fact>
@@ -125,6 +128,7 @@ Public Class ServiceTests
         Dim Probe As AspNetProbe = AspNetProbe.Create()
         Assert.Equal({0, 0}, Probe.SetUserID(DPLib.DPVar("DPPortNumber"), "admin", "secret"))
         Assert.Equal(-1, Probe.SetUserID(DPLib.DPVar("DPPortNumber"), "admin", "wrong")(0))
+        Assert.Equal(0, Probe.SetUserID(DPLib.DPVar("DPPortNumber"), "sales", "top,secret")(0))
     End Sub
 
 End Class
