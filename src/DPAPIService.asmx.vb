@@ -2235,9 +2235,6 @@ Public Class DPAPIService
                                     xCCName = xACHRoute
                                 Else
                                     xCardData = xCCNumber
-                                    If Len(xCCCVV) > 0 Then
-                                        xCardData = xCardData & "|" & xCCCVV
-                                    End If
                                     xCardData = xCardData & "|" & xCCCVV
                                 End If
                                 AlnoVioCmd = "payar~op=add,rectype=header,data=(`" & xTransType & "`,`" & xCustNumber & "`,`"
@@ -2643,7 +2640,7 @@ Public Class DPAPIService
 
                                     AlnoVioCmd = "updrec~filetype=so01,key=`" & SONumber & "`,fields=(ldate,packages,scac,pronum,status),data=(`"
                                     AlnoVioCmd = AlnoVioCmd & DPLib.DPCurrentDate() & "`,`" & NumberPackages & "`,`"
-                                    AlnoVioCmd = AlnoVioCmd & SOCarrier & "`,`" & ShipStatusDesc & "`,`" & "Shipped FedEx`),op=commit"
+                                    AlnoVioCmd = AlnoVioCmd & SOCarrier & "`,`" & TrackingNumber & "`,`" & "Shipped FedEx`),op=commit"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
 

@@ -91,10 +91,12 @@ Public Class PostingTests
             .ShipZip = "90210", .TaxAmount = "5.22", .FreightAmount = "6", .InvoiceDetail = "[{""ItemNumber"":""H300"",""LineDescription"":""Hammer"",""Quantity"":""3"",""UnitOfMeasure"":""EA"",""UnitPrice"":""15"",""SalesAmount"":""45""}," &
             "{""ItemNumber"":""012345678905"",""LineDescription"":""Widget"",""Quantity"":""1"",""UnitOfMeasure"":""EA"",""UnitPrice"":""9.99"",""SalesAmount"":""9.99""}]"})
         Assert.Equal(Before + 66.21, Balance("1002"), 2)
-        Dim Paid As ARPaymentResponse = Service.PostARPayment(New ARPaymentRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .TransactionDate = "121626",
-            .PaymentAmount = "66.21", .PaymentTypeCCorACH = "CC", .CreditCardNumber = "4111111111111111", .CreditCardExpiration = "1228", .CreditCardHolderName = "Bob Baker",
-            .OpenItemList = "[{""InvoiceNumber"":""" & Invoice.InvoiceNumber & """,""InvoiceType"":""1"",""InvoiceDate"":""121526"",""InvoiceAmount"":""66.21""}]"})
+        Dim Paid As ARPaymentResponse = Nothing
+        Dim Messages As String = MessagesDuring(Sub() Paid = Service.PostARPayment(New ARPaymentRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .TransactionDate = "121626",
+            .PaymentAmount = "66.21", .PaymentTypeCCorACH = "CC", .CreditCardNumber = "4111111111111111", .CreditCardSecurityCode = "123", .CreditCardExpiration = "1228", .CreditCardHolderName = "Bob Baker",
+            .OpenItemList = "[{""InvoiceNumber"":""" & Invoice.InvoiceNumber & """,""InvoiceType"":""1"",""InvoiceDate"":""121526"",""InvoiceAmount"":""66.21""}]"}))
         Assert.True(Paid.Success)
+        Assert.Contains("`4111111111111111|123`", Messages)
         Assert.NotEmpty(Paid.AuthNumber)
         Dim After As GetCustomerResponse = Customer("1002")
         Assert.DoesNotContain(Invoice.InvoiceNumber, JArray.Parse(After.UnpaidItems).Select(Function(i) i("InvoiceNumber").ToString()))

@@ -103,7 +103,7 @@ Public Class ServiceTests
         Dim Shipment As New OrderShipmentRequest With {.Username = "admin", .Password = "secret", .CarrierCode = "UPS", .AddTrackingDetailYN = "Y", .AddTrackingNoteYN = "y", .UpdateFreightChargeYN = "Y",
             .OrderShipmentList = "[{""OrderNumber"":""7001"",""TrackingNumber"":""1Z999"",""ShipMethod"":""Ground"",""FreightAmount"":""12.5"",""Weight"":""10.5"",""NumberPackages"":""2""}]"}
         Assert.True(Service.UpdateOrderShipments(Shipment).Success)
-        Assert.Equal({"0", DPLib.DPCurrentDate(), "2", "UPS", "Ground", "Shipped FedEx", "12.5"}, ErpFixture.Erp("getrec~filetype=so01,key=7001,fields=(ldate,packages,scac,pronum,status,framt)"))
+        Assert.Equal({"0", DPLib.DPCurrentDate(), "2", "UPS", "1Z999", "Shipped FedEx", "12.5"}, ErpFixture.Erp("getrec~filetype=so01,key=7001,fields=(ldate,packages,scac,pronum,status,framt)"))
         Assert.Equal({"0", "Tracking #: 1Z999"}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,4),fields=(desc)"))
         Assert.Equal({"0", "Shipped Via UPS Ground"}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,3),fields=(desc)"))
         Assert.Equal({"0", "Shipped on " & DPLib.DPFormatDate(DPLib.DPCurrentDate())}, ErpFixture.Erp("getrec~filetype=so02,key=(7001,5),fields=(desc)"))
