@@ -1037,7 +1037,7 @@ Public Class DPAPIService
                                 If rc = 0 Then
 
                                     'Header Added
-                                    Dim oArray As ArrayList = JsonConvert.DeserializeObject(Of ArrayList)(xItemBuf)
+                                    Dim oArray As ArrayList = If(JsonConvert.DeserializeObject(Of ArrayList)(xItemBuf), New ArrayList)
                                     For Each xItemData As Object In oArray
 
                                         MiscCode = GetJSONResult(xItemData.ToString, "SalesCode")
@@ -1085,11 +1085,17 @@ Public Class DPAPIService
                                             'Detail Added
                                         Else
                                             'Detail Failed
+                                            aRV.ErrorCode = "6"
+                                            aRV.ErrorDesc = "Invoice Detail Failed"
+                                            aRV.Success = False
+                                            Exit For
                                         End If
                                     Next
                                     AlnoVioCmd = "postar~op=commit"
-                                    rc = DPComm.DPSendMessage(AlnoVioCmd)
-                                    If rc = 0 Then
+                                    If aRV.Success = True Then rc = DPComm.DPSendMessage(AlnoVioCmd)
+                                    If aRV.Success = False Then
+                                        'Detail failed: the invoice is not committed
+                                    ElseIf rc = 0 Then
                                         'Commit Successful
                                         aRV.InvoiceNumber = DPComm.DPGetResult(1)
                                         aRV.Success = True
@@ -1422,7 +1428,7 @@ Public Class DPAPIService
                                 If rc = 0 Then
 
                                     'Header Added
-                                    Dim oArray As ArrayList = JsonConvert.DeserializeObject(Of ArrayList)(xItemBuf)
+                                    Dim oArray As ArrayList = If(JsonConvert.DeserializeObject(Of ArrayList)(xItemBuf), New ArrayList)
                                     For Each xItemData As Object In oArray
 
                                         xMiscCode = GetJSONResult(xItemData.ToString, "SalesCode")
@@ -1470,6 +1476,10 @@ Public Class DPAPIService
                                             'Detail Added
                                         Else
                                             'Detail Failed
+                                            aRV.ErrorCode = "6"
+                                            aRV.ErrorDesc = "Order Detail Failed"
+                                            aRV.Success = False
+                                            Exit For
                                         End If
                                     Next
 
@@ -1486,6 +1496,9 @@ Public Class DPAPIService
                                             'Detail Added
                                         Else
                                             'Detail Failed
+                                            aRV.ErrorCode = "6"
+                                            aRV.ErrorDesc = "Order Detail Failed"
+                                            aRV.Success = False
                                         End If
                                         AlnoVioCmd = "postso~op=add,rectype=detail,data=(`"
                                         AlnoVioCmd = AlnoVioCmd & ".." & "`,`" & "" & "`,`" & TrackingNumber & "`,`"
@@ -1498,12 +1511,17 @@ Public Class DPAPIService
                                             'Detail Added
                                         Else
                                             'Detail Failed
+                                            aRV.ErrorCode = "6"
+                                            aRV.ErrorDesc = "Order Detail Failed"
+                                            aRV.Success = False
                                         End If
                                     End If
 
                                     AlnoVioCmd = "postso~op=commit"
-                                    rc = DPComm.DPSendMessage(AlnoVioCmd)
-                                    If rc = 0 Then
+                                    If aRV.Success = True Then rc = DPComm.DPSendMessage(AlnoVioCmd)
+                                    If aRV.Success = False Then
+                                        'Detail failed: the order is not committed
+                                    ElseIf rc = 0 Then
                                         'Commit Successful
                                         aRV.SONumber = DPComm.DPGetResult(1)
                                         aRV.Success = True
@@ -2263,12 +2281,18 @@ Public Class DPAPIService
                                                 'Item Added
                                             Else
                                                 'Item Failed
+                                                aRV.ErrorCode = "6"
+                                                aRV.ErrorDesc = "Payment Item Failed"
+                                                aRV.Success = False
+                                                Exit For
                                             End If
                                         Next
                                     End If
                                     AlnoVioCmd = "payar~op=commit"
-                                    rc = DPComm.DPSendMessage(AlnoVioCmd)
-                                    If rc = 0 Then
+                                    If aRV.Success = True Then rc = DPComm.DPSendMessage(AlnoVioCmd)
+                                    If aRV.Success = False Then
+                                        'Item failed: the payment is not committed
+                                    ElseIf rc = 0 Then
                                         'Commit Successful
                                         aRV.AuthNumber = DPComm.DPGetResult(1)
                                         aRV.Success = True

@@ -57,6 +57,11 @@ Public Class PostingTests
         Assert.Equal(Before + 43.98, Balance("1002"), 2)
         Dim Unknown As ARInvoiceResponse = Service.PostARInvoice(New ARInvoiceRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "555", .InvoiceDetail = Lines})
         Assert.Equal({"2", "Customer Not Found"}, {Unknown.ErrorCode, Unknown.ErrorDesc})
+        ' A freight-only invoice has no lines; a line that the ERP refuses fails the invoice, and nothing is posted.
+        Assert.True(Service.PostARInvoice(New ARInvoiceRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .FreightAmount = "7"}).Success)
+        Dim Refused As ARInvoiceResponse = Service.PostARInvoice(New ARInvoiceRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .InvoiceDetail = Lines.Replace("""2""", """two""")})
+        Assert.Equal({"6", "Invoice Detail Failed"}, {Refused.ErrorCode, Refused.ErrorDesc})
+        Assert.Equal(Before + 50.98, Balance("1002"), 2)
     End Sub
 
     <Fact>
@@ -71,6 +76,8 @@ Public Class PostingTests
         Assert.Equal({"0", "G200", "3"}, ErpFixture.Erp("getrec~filetype=so02,key=(" & Posted.SONumber & ",2),fields=(item,weight)"))
         Assert.Equal({"0", "..", "UPS"}, ErpFixture.Erp("getrec~filetype=so02,key=(" & Posted.SONumber & ",3),fields=(sc,desc)"))
         Assert.Equal({"0", "..", "1Z123"}, ErpFixture.Erp("getrec~filetype=so02,key=(" & Posted.SONumber & ",4),fields=(sc,desc)"))
+        Assert.True(Service.PostSalesOrder(New SalesOrderRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002"}).Success)
+        Assert.Equal("6", Service.PostSalesOrder(New SalesOrderRequest With {.Username = "admin", .Password = "secret", .CustomerNumber = "1002", .OrderDetail = Lines.Replace("""2""", """two""")}).ErrorCode)
     End Sub
 
     <Fact>

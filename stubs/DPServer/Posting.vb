@@ -12,7 +12,10 @@ Partial Public Class Server
             ElseIf Conn.PostHeader Is Nothing OrElse Conn.PostVerb <> Verb Then
                 Return Fail("No header")
             Else
-                Conn.PostDetails.Add(ListArg(Args, "data"))
+                Dim Detail As List(Of String) = ListArg(Args, "data")
+                ' an invoice or order line's quantity and amount, where given, must be numbers
+                If Verb <> "payar" AndAlso {Detail(4), Detail(8)}.Any(Function(v) v.Length > 0 AndAlso Not IsNumeric(v)) Then Return Fail("Quantity or amount is not a number")
+                Conn.PostDetails.Add(Detail)
             End If
             Return "0"
         End If
