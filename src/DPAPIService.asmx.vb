@@ -190,9 +190,9 @@ Public Class DPAPIService
                             iAvailable = (CDbl(iOnHand) - CDbl(iReserved) + CDbl(iOnOrder))
                             aRV.ErrorCode = "0"
                             aRV.ItemDescription = iDesc
-                            aRV.ItemDescription2 = iDesc2
-                            aRV.ItemDescription3 = iDesc3
-                            aRV.ItemDescription4 = iDesc4
+                            aRV.ItemDescription2 = If(Mid(iDesc2, 1, 1) <> "*", iDesc2, "")
+                            aRV.ItemDescription3 = If(Mid(iDesc3, 1, 1) <> "*", iDesc3, "")
+                            aRV.ItemDescription4 = If(Mid(iDesc4, 1, 1) <> "*", iDesc4, "")
                             aRV.UnitOfMeasure = iUM
                             aRV.QuantityOnHand = iOnHand
                             aRV.QuantityReserved = iReserved

@@ -65,8 +65,12 @@ Public Class DPComm
 
     Public Function DPDisconnect() As Integer
         If ClientConnected Then
-            Call DPSendMessage("discon")
-            Call objClient.Close()
+            Try
+                Call DPSendMessage("discon")
+            Finally
+                Call objClient.Close()
+                objClient = New TcpClient
+            End Try
         End If
         ClientConnected = False
         DPDisconnect = 0
@@ -106,8 +110,15 @@ Public Class DPComm
             bytesRead = networkStream.Read(bytesToSend, 0, 1)
             strTmp = System.Text.Encoding.ASCII.GetString(bytesToSend, 0, 1)
 
-            ' get the length of the string that we want to read
-            bytesRead = networkStream.Read(bytesToSend, 0, 4)
+            ' get the length of the string that we want to read; it may come in pieces
+            bytesRead = 0
+            Do While bytesRead < 4
+                numberOfBytesRead = networkStream.Read(bytesToSend, bytesRead, 4 - bytesRead)
+                If numberOfBytesRead = 0 Then
+                    Throw New System.IO.IOException("Connection closed before the reply length was received.")
+                End If
+                bytesRead += numberOfBytesRead
+            Loop
             strTmp = System.Text.Encoding.ASCII.GetString(bytesToSend, 0, 4)
             iLen = Convert.ToInt32(strTmp)
 

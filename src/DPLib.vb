@@ -139,7 +139,7 @@ Public Class DPLib
             If (Len(System.Web.HttpContext.Current.Request.ServerVariables("QUERY_STRING")) > 0) Then
                 CurrentPage = CurrentPage & "?" & System.Web.HttpContext.Current.Request.ServerVariables("QUERY_STRING")
             End If
-            System.Web.HttpContext.Current.Response.Redirect(strNextPage & "?LastPage=" & CurrentPage)
+            System.Web.HttpContext.Current.Response.Redirect(strNextPage & "?LastPage=" & System.Web.HttpUtility.UrlEncode(CurrentPage))
         End If
         DPCheckLoggedIn = 0
     End Function

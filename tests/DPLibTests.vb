@@ -100,8 +100,8 @@ Public Class DPLibTests
     <Fact>
     Public Sub WebLoginStateRedirectsOnlyWhenLoggedOut()
         Dim Probe As AspNetProbe = AspNetProbe.Create()
-        Assert.Equal({"/shop/login.aspx?LastPage=/shop/cart.aspx?item=5|", "|admin", "/shop/login.aspx?LastPage=/shop/cart.aspx?item=5|"}, Probe.LoginSteps("cart.aspx", "item=5"))
-        Assert.Equal("/shop/login.aspx?LastPage=/shop/cart.aspx|", Probe.LoginSteps("cart.aspx", "")(0))
+        Assert.Equal({"/shop/login.aspx?LastPage=%2fshop%2fcart.aspx%3fitem%3d5|", "|admin", "/shop/login.aspx?LastPage=%2fshop%2fcart.aspx%3fitem%3d5|"}, Probe.LoginSteps("cart.aspx", "item=5"))
+        Assert.Equal("/shop/login.aspx?LastPage=%2fshop%2fcart.aspx|", Probe.LoginSteps("cart.aspx", "")(0))
     End Sub
 
 End Class
