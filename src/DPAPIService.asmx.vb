@@ -156,10 +156,10 @@ Public Class DPAPIService
                         aRV.RetailPrice = iRetailPrice
                         aRV.CustomerPrice = iRetailPrice
 
-                        Dim SQLItemNumber As String = DPLib.DPCommandText(aRequest.ItemNumber)
+                        Dim iItemNumber As String = DPLib.DPCommandText(aRequest.ItemNumber)
                         If CustomerYN = "Y" Then
                             'Get the customer price
-                            AlnoVioCmd = "getprice~itemno=`" & SQLItemNumber & "`,custno=`" & iCustNumber & "`"
+                            AlnoVioCmd = "getprice~itemno=`" & iItemNumber & "`,custno=`" & iCustNumber & "`"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc = 0 Then
                                 iCustPrice = DPComm.DPGetResult(1)
@@ -185,7 +185,7 @@ Public Class DPAPIService
                             iCountQty = DPComm.DPGetResult(9)
                             iRetailPrice = DPComm.DPGetResult(10)
 
-                            Dim SQLItemNumber As String = DPComm.DPGetResult(11)
+                            Dim iItemNumber As String = DPComm.DPGetResult(11)
 
                             iAvailable = (CDbl(iOnHand) - CDbl(iReserved) + CDbl(iOnOrder))
                             aRV.ErrorCode = "0"
@@ -204,7 +204,7 @@ Public Class DPAPIService
                             If CustomerYN = "Y" Then
                                 'Get the customer price
 
-                                AlnoVioCmd = "getprice~itemno=`" & SQLItemNumber & "`,custno=`" & iCustNumber & "`"
+                                AlnoVioCmd = "getprice~itemno=`" & iItemNumber & "`,custno=`" & iCustNumber & "`"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
                                     iCustPrice = DPComm.DPGetResult(1)
