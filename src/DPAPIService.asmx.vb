@@ -1160,7 +1160,7 @@ Public Class DPAPIService
 
         Dim iFreight As String = ""
         Dim iDeposit As String = ""
-        Dim iBillingType As String = ""
+        Dim iCustName As String = ""
         Dim iCustEmail As String = ""
         Dim xsTaxFlag As String = ""
         Dim xTaxAmt As String = "0.00"
@@ -1182,7 +1182,7 @@ Public Class DPAPIService
 
         Dim xItemBuf As String = ""
 
-        Dim CustomerPayTerms As String = DPLib.DPVar("DPWebCustomer")
+        Dim WebCustomerNumber As String = DPLib.DPVar("DPWebCustomer")
 
         Dim WebCustomerYN As String = "N"
 
@@ -1357,20 +1357,20 @@ Public Class DPAPIService
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
                                     iCustNumber = DPComm.DPGetResult(1)
-                                    iBillingType = DPComm.DPGetResult(2)
+                                    iCustName = DPComm.DPGetResult(2)
                                 Else
                                     'Check the user file
                                     AlnoVioCmd = "getrec~filetype=ar08,keyno=2,key=`" & iCustEmail & "`,fields=(cnum,sname)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
                                         iCustNumber = DPComm.DPGetResult(1)
-                                        iBillingType = DPComm.DPGetResult(2)
+                                        iCustName = DPComm.DPGetResult(2)
                                     Else
-                                        iCustNumber = CustomerPayTerms
+                                        iCustNumber = WebCustomerNumber
                                         AlnoVioCmd = "getrec~filetype=ar01,keyno=1,key=`" & iCustNumber & "`,fields=(num,name)"
                                         rc = DPComm.DPSendMessage(AlnoVioCmd)
                                         If rc = 0 Then
-                                            iBillingType = DPComm.DPGetResult(2)
+                                            iCustName = DPComm.DPGetResult(2)
                                             WebCustomerYN = "Y"
                                         Else
                                             AccountFlag = "N"
@@ -1378,7 +1378,7 @@ Public Class DPAPIService
                                     End If
                                 End If
                             Else
-                                iBillingType = DPComm.DPGetResult(2)
+                                iCustName = DPComm.DPGetResult(2)
                             End If
 
                             If AccountFlag = "N" Then
@@ -1531,9 +1531,9 @@ Public Class DPAPIService
 
                                         If iDeposit.Length > 0 Then
                                             If CDbl(iDeposit) <> 0 Then
-                                                Dim POSTDepositType As String = DPLib.DPVar("DPSODepositType")
-                                                AlnoVioCmd = "postdep~orderno=`" & iOrderNumber & "`,amt=`" & iDeposit & "`,paytype=" & POSTDepositType
-                                                AlnoVioCmd = AlnoVioCmd & ",name=`" & iBillingType & "`,cardno=,expdate="
+                                                Dim DepositType As String = DPLib.DPVar("DPSODepositType")
+                                                AlnoVioCmd = "postdep~orderno=`" & iOrderNumber & "`,amt=`" & iDeposit & "`,paytype=" & DepositType
+                                                AlnoVioCmd = AlnoVioCmd & ",name=`" & iCustName & "`,cardno=,expdate="
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
                                                     'Deposit Successful
@@ -1547,7 +1547,7 @@ Public Class DPAPIService
 
 
                                             Dim UserName, Note1, CurrentDate, CurrentTime As String
-                                            Dim x1 As Integer
+                                            Dim NoteLine As Integer
 
                                             UserName = "WEB"
                                             CurrentDate = DPLib.DPCurrentDate()
@@ -1566,11 +1566,11 @@ Public Class DPAPIService
                                                 'Billing Note failed - Continue anyway
                                             End If
 
-                                            x1 = 1
+                                            NoteLine = 1
 
                                             'Ship Name
                                             If Len(iShipName) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipName & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1578,11 +1578,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship Name failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Ship Address Line 1
                                             If Len(iShipAddr1) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipAddr1 & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1590,11 +1590,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship Addr 1 failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Ship Address Line 2
                                             If Len(iShipAddr2) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipAddr2 & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1602,11 +1602,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship Addr 2 failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Ship City
                                             If Len(iShipCity) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipCity & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1614,11 +1614,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship City failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Ship State
                                             If Len(iShipState) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipState & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1626,11 +1626,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship State failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Ship Zip
                                             If Len(iShipZip) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iShipZip & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1638,11 +1638,11 @@ Public Class DPAPIService
                                                 Else
                                                     'Ship Zip failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
                                             'Customer Email
                                             If Len(iCustEmail) > 0 Then
-                                                AlnoVioCmd = "addrec~fields=(note[" & CStr(x1) & "]),data=(`"
+                                                AlnoVioCmd = "addrec~fields=(note[" & NoteLine & "]),data=(`"
                                                 AlnoVioCmd = AlnoVioCmd & iCustEmail & "`)"
                                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                                 If rc = 0 Then
@@ -1650,7 +1650,7 @@ Public Class DPAPIService
                                                 Else
                                                     'Customer Email failed - Continue anyway
                                                 End If
-                                                x1 = x1 + 1
+                                                NoteLine = NoteLine + 1
                                             End If
 
                                             AlnoVioCmd = "addrec~op=commit"
