@@ -1706,11 +1706,11 @@ Public Class DPAPIService
 
         Dim iInvDate As String
         Dim iBal3, iBal2, iBal1, iBalCurr, iBalExtra As String
-        Dim TotalOwnedDbl As Double
+        Dim TotalOwedDbl As Double
         Dim iType As String
         Dim iName, iAddr1, iAddr2, iCity, iState, iZip, iCountry, iInvNum, iDesc As String
         Dim iSales, iTax, iFreight As String
-        Dim iAmtPaid, iDueDate, iPostDate As String
+        Dim iPaidYN, iDueDate, iPostDate As String
         Dim iPaidToDate As String
         Dim iSalesman As String
         Dim AmtDue As Double
@@ -1833,7 +1833,7 @@ Public Class DPAPIService
                                     iBalExtra = DPComm.DPGetResult(14)
 
                                     'Total owed = sum of all ageing buckets
-                                    TotalOwnedDbl = CDbl(iBal3) + CDbl(iBal2) + CDbl(iBal1) + CDbl(iBalCurr) + CDbl(iBalExtra)
+                                    TotalOwedDbl = CDbl(iBal3) + CDbl(iBal2) + CDbl(iBal1) + CDbl(iBalCurr) + CDbl(iBalExtra)
                                     'get list of transactions
                                     AlnoVioCmd = "getrec~filetype=ar02,begkey=(`" & iCustNumber & "`,#f,#f,#f),"
                                     AlnoVioCmd = AlnoVioCmd & "endkey=(`" & iCustNumber & "`,#l,#l,#l),"
@@ -1844,7 +1844,7 @@ Public Class DPAPIService
                                         iType = DPComm.DPGetResult(2)
                                         iInvNum = DPComm.DPGetResult(3)
                                         iDesc = DPComm.DPGetResult(4)
-                                        iAmtPaid = DPComm.DPGetResult(5)
+                                        iPaidYN = DPComm.DPGetResult(5)
                                         iSales = DPComm.DPGetResult(6)
                                         iTax = DPComm.DPGetResult(7)
                                         iFreight = DPComm.DPGetResult(8)
@@ -1854,7 +1854,7 @@ Public Class DPAPIService
 
                                         AmtDue = CDbl(iSales) + CDbl(iTax) + CDbl(iFreight) - CDbl(iPaidToDate)
 
-                                        If CInt(iAmtPaid) = 0 And CInt(iType) <= 100 Then
+                                        If CInt(iPaidYN) = 0 And CInt(iType) <= 100 Then
                                             Dim iTypeDesc As String = ""
                                             If CInt(iType) = 0 Then
                                                 iTypeDesc = "NS"
@@ -1917,7 +1917,7 @@ Public Class DPAPIService
                                     aRV.BillState = iState
                                     aRV.BillZip = iZip
                                     aRV.BillCountry = iCountry
-                                    aRV.BalanceDue = CStr(TotalOwnedDbl)
+                                    aRV.BalanceDue = CStr(TotalOwedDbl)
                                     aRV.UnpaidItems = jOpenItems
 
                                 End If
