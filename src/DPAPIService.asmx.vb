@@ -986,19 +986,16 @@ Public Class DPAPIService
                             AlnoVioCmd = "getrec~filetype=ar01,keyno=1,key=`" & iCustNumber & "`,fields=(num)"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc <> 0 Then
-                                Dim inCustNum As String
                                 AlnoVioCmd = "getrec~filetype=ar01,keyno=4,key=`" & iCustEmail & "`,fields=(num)"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
-                                    inCustNum = DPComm.DPGetResult(1)
-                                    iCustNumber = inCustNum
+                                    iCustNumber = DPComm.DPGetResult(1)
                                 Else
                                     'Check the user file
                                     AlnoVioCmd = "getrec~filetype=ar08,keyno=2,key=`" & iCustEmail & "`,fields=(cnum)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
-                                        inCustNum = DPComm.DPGetResult(1)
-                                        iCustNumber = inCustNum
+                                        iCustNumber = DPComm.DPGetResult(1)
                                     Else
                                         CustomerYN = "N"
                                     End If
@@ -1779,19 +1776,16 @@ Public Class DPAPIService
                             AlnoVioCmd = "getrec~filetype=ar01,keyno=1,key=`" & iCustNumber & "`,fields=(num)"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc <> 0 Then
-                                Dim inCustNum As String
                                 AlnoVioCmd = "getrec~filetype=ar01,keyno=4,key=`" & iCustEmail & "`,fields=(num)"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
-                                    inCustNum = DPComm.DPGetResult(1)
-                                    iCustNumber = inCustNum
+                                    iCustNumber = DPComm.DPGetResult(1)
                                 Else
                                     'Check the user file
                                     AlnoVioCmd = "getrec~filetype=ar08,keyno=2,key=`" & iCustEmail & "`,fields=(cnum)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
-                                        inCustNum = DPComm.DPGetResult(1)
-                                        iCustNumber = inCustNum
+                                        iCustNumber = DPComm.DPGetResult(1)
                                     Else
                                         AccountFlag = "N"
                                     End If
@@ -2004,19 +1998,16 @@ Public Class DPAPIService
                         AlnoVioCmd = "getrec~filetype=ar01,keyno=1,key=`" & iCustNumber & "`,fields=(num)"
                         rc = DPComm.DPSendMessage(AlnoVioCmd)
                         If rc <> 0 Then
-                            Dim inCustNum As String
                             AlnoVioCmd = "getrec~filetype=ar01,keyno=4,key=`" & iCustEmail & "`,fields=(num)"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc = 0 Then
-                                inCustNum = DPComm.DPGetResult(1)
-                                iCustNumber = inCustNum
+                                iCustNumber = DPComm.DPGetResult(1)
                             Else
                                 'Check the user file
                                 AlnoVioCmd = "getrec~filetype=ar08,keyno=2,key=`" & iCustEmail & "`,fields=(cnum)"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
-                                    inCustNum = DPComm.DPGetResult(1)
-                                    iCustNumber = inCustNum
+                                    iCustNumber = DPComm.DPGetResult(1)
                                 Else
                                     AccountFlag = "N"
                                 End If
@@ -2217,19 +2208,16 @@ Public Class DPAPIService
                             AlnoVioCmd = "getrec~filetype=ar01,keyno=1,key=`" & xCustNumber & "`,fields=(num)"
                             rc = DPComm.DPSendMessage(AlnoVioCmd)
                             If rc <> 0 Then
-                                Dim inCustNum As String
                                 AlnoVioCmd = "getrec~filetype=ar01,keyno=4,key=`" & xCustEmail & "`,fields=(num)"
                                 rc = DPComm.DPSendMessage(AlnoVioCmd)
                                 If rc = 0 Then
-                                    inCustNum = DPComm.DPGetResult(1)
-                                    xCustNumber = inCustNum
+                                    xCustNumber = DPComm.DPGetResult(1)
                                 Else
                                     'Check the user file
                                     AlnoVioCmd = "getrec~filetype=ar08,keyno=2,key=`" & xCustEmail & "`,fields=(cnum)"
                                     rc = DPComm.DPSendMessage(AlnoVioCmd)
                                     If rc = 0 Then
-                                        inCustNum = DPComm.DPGetResult(1)
-                                        xCustNumber = inCustNum
+                                        xCustNumber = DPComm.DPGetResult(1)
                                     Else
                                         AccountFlag = "N"
                                     End If
