@@ -2327,12 +2327,11 @@ Public Class DPAPIService
         Dim DPComm As New DPComm
         Dim DPComm1 As New DPComm
 
-        Dim SOPrimary, SOCompany, SONumber, SOStatus, OrderStatus, SOCode, SOShipName, SOShipAddr1, SOShipAddr2, SOShipAddr3, SOShipAddr4, SOShipCity, SOShipState, SOShipZip, SOShipCountry As String
-        Dim JSONResultStr As String
+        Dim SOType, SOCompany, SONumber, CurrentStatus, OrderStatus, SOCode, SOShipName, SOShipAddr1, SOShipAddr2, SOShipAddr3, SOShipAddr4, SOShipCity, SOShipState, SOShipZip, SOShipCountry As String
+        Dim NewStatus As String
         Dim CustNumber As String
         Dim SOOrderList As New List(Of OrderList)
-        Dim szResult As String = ""
-        Dim WeightAccum, LineNonstock As Double
+        Dim WeightAccum, LineUnshipped As Double
         Dim LineQty, LineShipped As String
         Dim SOShipEmail As String
         Dim ItemWeight As String
@@ -2380,17 +2379,17 @@ Public Class DPAPIService
                         Else
 
                             If String.IsNullOrEmpty(aRequest.CurrentStatus) = True Then
-                                SOStatus = ""
+                                CurrentStatus = ""
                             Else
-                                SOStatus = aRequest.CurrentStatus
+                                CurrentStatus = aRequest.CurrentStatus
                             End If
                             If String.IsNullOrEmpty(aRequest.NewStatus) = True Then
-                                JSONResultStr = ""
+                                NewStatus = ""
                             Else
-                                JSONResultStr = DPLib.DPCommandText(aRequest.NewStatus)
+                                NewStatus = DPLib.DPCommandText(aRequest.NewStatus)
                             End If
 
-                            If SOStatus.Length = 0 Or JSONResultStr.Length = 0 Then
+                            If CurrentStatus.Length = 0 Or NewStatus.Length = 0 Then
                                 aRV.ErrorCode = "2"
                                 aRV.ErrorDesc = "CurrentStatus or NewStatus Not Specified"
                                 aRV.Success = False
@@ -2414,7 +2413,7 @@ Public Class DPAPIService
                                     CustNumber = DPComm.DPGetResult(2)
                                     SOCompany = DPComm.DPGetResult(3)
                                     OrderStatus = DPComm.DPGetResult(4)
-                                    SOPrimary = DPComm.DPGetResult(5)
+                                    SOType = DPComm.DPGetResult(5)
                                     SOShipEmail = DPComm.DPGetResult(6)
 
                                     SOShipName = DPComm.DPGetResult(7)
@@ -2428,8 +2427,8 @@ Public Class DPAPIService
                                     SOShipCountry = DPComm.DPGetResult(15)
                                     SOCode = DPComm.DPGetResult(16)
 
-                                    If CInt(SOPrimary) > 0 And CInt(SOPrimary) < 5 Then
-                                        If StrComp(OrderStatus, SOStatus, vbTextCompare) = 0 Then
+                                    If CInt(SOType) > 0 And CInt(SOType) < 5 Then
+                                        If StrComp(OrderStatus, CurrentStatus, vbTextCompare) = 0 Then
 
                                             'SO is the right status.  If the order is an invoice, credit memo, debit memo, or finance charge
                                             'and the order status equals the current status, get the customer address for bill to and/or
@@ -2487,9 +2486,9 @@ Public Class DPAPIService
                                                 LineQty = DPComm1.DPGetResult(1)
                                                 LineShipped = DPComm1.DPGetResult(2)
                                                 ItemWeight = DPComm1.DPGetResult(3)
-                                                LineNonstock = CDbl(LineQty) - CDbl(LineShipped)
+                                                LineUnshipped = CDbl(LineQty) - CDbl(LineShipped)
 
-                                                WeightAccum = WeightAccum + (LineNonstock * CDbl(ItemWeight))
+                                                WeightAccum = WeightAccum + (LineUnshipped * CDbl(ItemWeight))
 
                                                 rc1 = DPComm1.DPSendMessage("getrec~next")
                                             End While
@@ -2498,7 +2497,6 @@ Public Class DPAPIService
 
                                             Dim OneItem As New OrderList
                                             OneItem.CustomerNumber = CustNumber
-                                            OneItem.CustomerName = SOCompany
                                             OneItem.CustomerName = SOCompany
                                             OneItem.Address1 = SOShipAddr1
                                             OneItem.Address2 = SOShipAddr2
@@ -2513,7 +2511,7 @@ Public Class DPAPIService
                                             OneItem.EmailAddress = SOShipEmail
                                             SOOrderList.Add(OneItem)
 
-                                            DPComm1.DPSendMessage("updrec~filetype=so01,key=`" & SONumber & "`,fields=(status),data=(`" & JSONResultStr & "`),op=commit")
+                                            DPComm1.DPSendMessage("updrec~filetype=so01,key=`" & SONumber & "`,fields=(status),data=(`" & NewStatus & "`),op=commit")
 
                                         End If
                                     End If
@@ -2522,9 +2520,8 @@ Public Class DPAPIService
                                 End While
                                 DPComm1.DPDisconnect()
 
-                                szResult = JsonConvert.SerializeObject(SOOrderList)
                                 aRV.Success = True
-                                aRV.OrderList = szResult
+                                aRV.OrderList = JsonConvert.SerializeObject(SOOrderList)
 
                             End If
 
