@@ -2556,9 +2556,9 @@ Public Class DPAPIService
         Dim TrackNoteYN As String = ""
         Dim UpdateFreightYN As String = ""
 
-        Dim OrderSHLine As String = ""
+        Dim ShipmentList As String = ""
 
-        Dim SONumber, TrackingNumber, ShipStatusDesc, NumberPackages, Weight As String
+        Dim SONumber, TrackingNumber, ShipMethod, NumberPackages, Weight As String
 
         Dim FreightAmt As String = ""
 
@@ -2566,7 +2566,7 @@ Public Class DPAPIService
 
         SONumber = ""
         TrackingNumber = ""
-        ShipStatusDesc = "CC"
+        ShipMethod = "CC"
         NumberPackages = ""
         Weight = ""
 
@@ -2626,26 +2626,26 @@ Public Class DPAPIService
                             End If
 
                             If String.IsNullOrEmpty(aRequest.OrderShipmentList) = True Then
-                                OrderSHLine = ""
+                                ShipmentList = ""
                             Else
-                                OrderSHLine = aRequest.OrderShipmentList
+                                ShipmentList = aRequest.OrderShipmentList
                             End If
 
-                            If OrderSHLine.Length = 0 Then
+                            If ShipmentList.Length = 0 Then
                                 aRV.ErrorCode = "2"
                                 aRV.ErrorDesc = "Order Shipment List Empty"
                                 aRV.Success = False
                             Else
 
-                                Dim oArray As ArrayList = JsonConvert.DeserializeObject(Of ArrayList)(OrderSHLine)
-                                For Each xStockItem As Object In oArray
+                                Dim oArray As ArrayList = JsonConvert.DeserializeObject(Of ArrayList)(ShipmentList)
+                                For Each xShipmentData As Object In oArray
 
-                                    SONumber = GetJSONResult(xStockItem.ToString, "OrderNumber")
-                                    TrackingNumber = GetJSONResult(xStockItem.ToString, "TrackingNumber")
-                                    ShipStatusDesc = GetJSONResult(xStockItem.ToString, "ShipMethod")
-                                    FreightAmt = GetJSONResult(xStockItem.ToString, "FreightAmount")
-                                    Weight = GetJSONResult(xStockItem.ToString, "Weight")
-                                    NumberPackages = GetJSONResult(xStockItem.ToString, "NumberPackages")
+                                    SONumber = GetJSONResult(xShipmentData.ToString, "OrderNumber")
+                                    TrackingNumber = GetJSONResult(xShipmentData.ToString, "TrackingNumber")
+                                    ShipMethod = GetJSONResult(xShipmentData.ToString, "ShipMethod")
+                                    FreightAmt = GetJSONResult(xShipmentData.ToString, "FreightAmount")
+                                    Weight = GetJSONResult(xShipmentData.ToString, "Weight")
+                                    NumberPackages = GetJSONResult(xShipmentData.ToString, "NumberPackages")
 
                                     AlnoVioCmd = "updrec~filetype=so01,key=`" & SONumber & "`,fields=(ldate,packages,scac,pronum,status),data=(`"
                                     AlnoVioCmd = AlnoVioCmd & DPLib.DPCurrentDate() & "`,`" & NumberPackages & "`,`"
@@ -2669,7 +2669,7 @@ Public Class DPAPIService
 
                                             AlnoVioCmd = "addrec~filetype=so02,fields=(sonum,linenum,sc,desc),data=(`" & SONumber & "`,`"
                                             AlnoVioCmd = AlnoVioCmd & LineNumber & "`,.,`"
-                                            AlnoVioCmd = AlnoVioCmd & "Shipped Via " & SOCarrier & " " & ShipStatusDesc & "`),op=commit"
+                                            AlnoVioCmd = AlnoVioCmd & "Shipped Via " & SOCarrier & " " & ShipMethod & "`),op=commit"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
                                             LineNumber = LineNumber + 1
@@ -2698,13 +2698,13 @@ Public Class DPAPIService
                                             AlnoVioCmd = AlnoVioCmd & ",`" & "FedEx Shipment`)"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
-                                            AlnoVioCmd = "addrec~fields=(note[1]),data=(`" & "Shipped Via FedEx " & ShipStatusDesc & " on " & DPLib.DPFormatDate(DPLib.DPCurrentDate()) & "`)"
+                                            AlnoVioCmd = "addrec~fields=(note[1]),data=(`" & "Shipped Via FedEx " & ShipMethod & " on " & DPLib.DPFormatDate(DPLib.DPCurrentDate()) & "`)"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
                                             AlnoVioCmd = "addrec~fields=(note[2]),data=(`" & "Tracking #: " & TrackingNumber & "`)"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
-                                            AlnoVioCmd = "addrec~fields=(note[3]),data=(`" & ShipStatusDesc & "`)"
+                                            AlnoVioCmd = "addrec~fields=(note[3]),data=(`" & ShipMethod & "`)"
                                             rc = DPComm.DPSendMessage(AlnoVioCmd)
 
                                             AlnoVioCmd = "addrec~fields=(note[4]),data=(`Weight: " & Weight & " lbs`)"
