@@ -2240,8 +2240,7 @@ Public Class DPAPIService
                                     xCCExp = "Y"
                                     xCCName = xACHRoute
                                 Else
-                                    xCardData = xCCNumber
-                                    xCardData = xCardData & "|" & xCCCVV
+                                    xCardData = xCCNumber & "|" & xCCCVV
                                 End If
                                 AlnoVioCmd = "payar~op=add,rectype=header,data=(`" & xTransType & "`,`" & xCustNumber & "`,`"
                                 AlnoVioCmd = AlnoVioCmd & xTransDate & "`," & xNotes & ",Payment,"
